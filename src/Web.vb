@@ -1,0 +1,27 @@
+Public Class Web
+    ''' <summary>
+    ''' Returns False without downloading when the file exists, otherwise True. Blocks the caller
+    ''' throughout.
+    ''' </summary>
+    Public Shared Function Download(url As String, destDir As String, destFileName As String) As Boolean
+        ' Falls back to the last URL segment, so "a/b/model.zip" gives "model.zip".
+        If Equals(destFileName, Nothing) Then destFileName = url.Split("/"c).Last()
+        System.IO.Directory.CreateDirectory(destDir)
+        Dim relativeFilePath As String = System.IO.Path.Combine(destDir, destFileName)
+        If System.IO.File.Exists(relativeFilePath) Then
+            Console.WriteLine(($"{relativeFilePath} already exists."))
+            Return False
+        End If
+        Dim wC = New System.Net.WebClient()
+        Console.WriteLine($"Downloading {relativeFilePath}")
+        Dim tsk As System.Threading.Tasks.Task = System.Threading.Tasks.Task.Run(Sub() wC.DownloadFile(url, relativeFilePath))
+        ' Prints one dot per second while the pool thread downloads.
+        While Not tsk.IsCompleted
+            System.Threading.Thread.Sleep(1000)
+            Console.Write(".")
+        End While
+        Console.WriteLine("")
+        Console.WriteLine($"Downloaded {relativeFilePath}")
+        Return True
+    End Function
+End Class
