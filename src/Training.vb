@@ -185,7 +185,7 @@ Public Class DNNBinaryImageClassificationTrainer
             Dim BatchSize As Integer = CType(thisArg(6), Integer)
             Dim LearningRate As Single = CType(thisArg(7), Single)
 
-            Dim OutputMlNetModelFilePath As String = OutputMlNetModelFolder & "\TrainedModel.zip"
+            Dim OutputMlNetModelFilePath As String = Path.Combine(OutputMlNetModelFolder, "TrainedModel.zip")
 
             ' Cancellation is only cooperative, so this check repeats between steps. Each check
             ' reports stage 9 and sets e.Cancel so that RunWorkerCompleted sees Cancelled.
@@ -238,7 +238,7 @@ Public Class DNNBinaryImageClassificationTrainer
             BackgroundTrainer.ReportProgress(3, "")
             BackgroundTrainer.ReportProgress(3, "*** Initializing training ***")
 
-            Dim imageDataView As IDataView = mlCtx.Data.LoadFromEnumerable(images, Nothing)
+            Dim imageDataView As IDataView = mlCtx.Data.LoadFromEnumerable(images)
             ' Files arrive grouped by folder, which means grouped by label, so rows are mixed
             ' before the split. The pool holds 10,000 rows, and seed 1 is fixed regardless of
             ' Seed.
