@@ -64,7 +64,7 @@ Public Class TrainingTests
         Assert.Equal(stages.OrderBy(Function(s) s), stages)
         Assert.Equal(Enumerable.Range(1, 9), stages.Distinct())
         Dim stageZero = run.Messages.Where(Function(m) m.Stage = 0).Select(Function(m) m.Msg).ToList()
-        Assert.Contains(stageZero, Function(m) m.Contains("Epoch: 4") AndAlso m.Contains("Accuracy"))
+        Assert.Contains(stageZero, Function(m) m.StartsWith("validation set, epoch 4: accuracy"))
         Assert.Equal(2, stageZero.Where(Function(m) m.Contains("AccuracyMacro")).Count())
         Assert.Equal((9, "*** TrainedModel.zip saved ***"), run.Messages.Last())
         Dim modelPath As String = Path.Combine(images & "-out", "TrainedModel.zip")

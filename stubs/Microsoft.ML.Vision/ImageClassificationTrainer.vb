@@ -39,7 +39,7 @@ Public Class ImageClassificationTrainer
         End Sub
 
         Public Overrides Function ToString() As String
-            Return $"Dataset used: {DatasetName}, Epoch: {Epoch}, Accuracy: {Accuracy:0.####}, Cross-Entropy: {CrossEntropy:0.####}"
+            Return $"{DatasetName} set, epoch {Epoch}: accuracy {Accuracy:0.####}, cross-entropy {CrossEntropy:0.####}"
         End Function
     End Class
 
@@ -69,8 +69,8 @@ Public Class ImageClassificationTrainer
         Dim model As MulticlassPredictionTransformer(Of MaximumEntropyModelParameters) = Nothing
         For epoch As Integer = 0 To trainerOptions.Epoch - 1
             model = trainer.Fit(trainFeatures, model?.Model)
-            ReportMetrics("Train", epoch, model, trainFeatures)
-            If validationFeatures IsNot Nothing Then ReportMetrics("Validation", epoch, model, validationFeatures)
+            ReportMetrics("train", epoch, model, trainFeatures)
+            If validationFeatures IsNot Nothing Then ReportMetrics("validation", epoch, model, validationFeatures)
         Next
         Return New TransformerChain(Of ITransformer)(featurizerModel, model)
     End Function
