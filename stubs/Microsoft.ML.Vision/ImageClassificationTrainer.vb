@@ -43,7 +43,6 @@ Public Class ImageClassificationTrainer
         End Function
     End Class
 
-    Private Const FeaturesColumnName As String = "Features"
     Private ReadOnly mlContext As New MLContext(seed:=1)
     Private ReadOnly trainerOptions As Options
     Private ReadOnly featurizer As IEstimator(Of ITransformer)
@@ -56,7 +55,7 @@ Public Class ImageClassificationTrainer
         trainer = mlContext.MulticlassClassification.Trainers.LbfgsMaximumEntropy(
             New LbfgsMaximumEntropyMulticlassTrainer.Options() With {
                 .LabelColumnName = options.LabelColumnName,
-                .FeatureColumnName = FeaturesColumnName,
+                .FeatureColumnName = NameOf(PixelGrid.Features),
                 .MaximumNumberOfIterations = 1})
     End Sub
 
