@@ -169,8 +169,8 @@ Public Class DNNBinaryImageClassificationTrainer
     End Sub
 
     ''' <summary>
-    ''' Runs on a pool thread. Only OperationCanceledException is caught. Any other exception still
-    ''' ends with TrainingCompleted(False).
+    ''' Runs on a pool thread. Only OperationCanceledException is caught. Any other exception is
+    ''' reported as stage 9 by RunWorkerCompleted, then ends with TrainingCompleted(False).
     ''' </summary>
     Private Sub BackgroundTrainer_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundTrainer.DoWork
         Try
@@ -375,7 +375,9 @@ Public Class DNNBinaryImageClassificationTrainer
     End Sub
 
     Private Sub BackgroundTrainer_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundTrainer.RunWorkerCompleted
-        ' Cancelled is True only when DoWork set e.Cancel. Exceptions do not set it.
+        ' Cancelled is True only when DoWork set e.Cancel. Exceptions do not set it, so their message
+        ' is the outcome.
+        If e.Error IsNot Nothing Then RaiseEvent ProgressMessage(9, $"*** Training failed: {e.Error.Message} ***")
         RaiseEvent TrainingCompleted(e.Cancelled)
 
     End Sub

@@ -1,7 +1,7 @@
 Public Class Web
     ''' <summary>
     ''' Returns False without downloading when the file exists, otherwise True. Blocks the caller
-    ''' throughout.
+    ''' throughout. A failed download throws its exception.
     ''' </summary>
     Public Shared Function Download(url As String, destDir As String, destFileName As String) As Boolean
         ' Falls back to the last URL segment, so "a/b/model.zip" gives "model.zip".
@@ -20,7 +20,9 @@ Public Class Web
             System.Threading.Thread.Sleep(1000)
             Console.Write(".")
         End While
+        wC.Dispose()
         Console.WriteLine("")
+        tsk.GetAwaiter().GetResult()
         Console.WriteLine($"Downloaded {relativeFilePath}")
         Return True
     End Function

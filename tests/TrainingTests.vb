@@ -94,4 +94,15 @@ Public Class TrainingTests
         Assert.DoesNotContain(run.Messages, Function(m) m.Stage = 5)
         Assert.False(File.Exists(Path.Combine(images & "-out", "TrainedModel.zip")))
     End Sub
+
+    <Fact>
+    Public Sub AFailedRunEndsWithItsErrorAsTheOutcome()
+        Dim run As New TrainingRun()
+        run.Trainer.StartTraining(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()), Path.GetTempPath())
+        Assert.True(run.Completed.Wait(TimeSpan.FromMinutes(1)))
+
+        Assert.False(run.AbortedByUser)
+        Assert.Equal(9, run.Messages.Last().Stage)
+        Assert.StartsWith("*** Training failed: ", run.Messages.Last().Msg)
+    End Sub
 End Class

@@ -20,6 +20,14 @@ Public Class WebTests
             Assert.True(Web.Download(url, destDir, Nothing))
             Assert.Equal("model bytes", File.ReadAllText(Path.Combine(destDir, "model.zip")))
             Assert.False(Web.Download(url, destDir, Nothing))
+
+            Task.Run(Sub()
+                         Dim context = listener.GetContext()
+                         context.Response.StatusCode = 404
+                         context.Response.Close()
+                     End Sub)
+            Assert.Throws(Of WebException)(Function() Web.Download($"http://127.0.0.1:{port}/missing.zip", destDir, Nothing))
+            Assert.False(File.Exists(Path.Combine(destDir, "missing.zip")))
         End Using
     End Sub
 End Class
