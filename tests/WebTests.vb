@@ -9,11 +9,11 @@ Public Class WebTests
             listener.Prefixes.Add($"http://127.0.0.1:{port}/")
             listener.Start()
             Task.Run(Sub()
-                                      Dim context = listener.GetContext()
-                                      Dim body = Text.Encoding.UTF8.GetBytes("model bytes")
-                                      context.Response.OutputStream.Write(body, 0, body.Length)
-                                      context.Response.Close()
-                                  End Sub)
+                         Dim context = listener.GetContext()
+                         Dim body = Text.Encoding.UTF8.GetBytes("model bytes")
+                         context.Response.OutputStream.Write(body, 0, body.Length)
+                         context.Response.Close()
+                     End Sub)
             Dim destDir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
             Dim url As String = $"http://127.0.0.1:{port}/files/model.zip"
 
