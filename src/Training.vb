@@ -134,7 +134,7 @@ Public Class DNNBinaryImageClassificationTrainer
     ''' active. The second argument is used as a folder, and TrainedModel.zip is written inside it.
     ''' </summary>
     Public Sub StartTraining(fullImagesetFolderPath As String,
-                             outputMlNetModelFilePath As String,
+                             outputMlNetModelFolder As String,
                              Optional MLSeed As Integer = 3,
                              Optional MLTestFraction As Single = 0.2F,
                              Optional MLArch As Architecture = Architecture.ResnetV250,
@@ -144,7 +144,7 @@ Public Class DNNBinaryImageClassificationTrainer
 
         ' The order of this array is the unpack order in DoWork. Change both together.
         BackgroundTrainer.RunWorkerAsync(New Object() {fullImagesetFolderPath,
-                                                       outputMlNetModelFilePath,
+                                                       outputMlNetModelFolder,
                                                        MLSeed,
                                                        MLTestFraction,
                                                        MLArch,
@@ -402,7 +402,7 @@ Public Class FileUtils
     ''' rather than at the call. Subfolders are searched.
     ''' </summary>
     Public Shared Iterator Function LoadImagesFromDirectory(folder As String,
-                                                            Optional useFolderNameasLabel As Boolean = True) As IEnumerable(Of ImageData)
+                                                            Optional useFolderNameAsLabel As Boolean = True) As IEnumerable(Of ImageData)
 
         For Each filePath As String In System.IO.Directory.GetFiles(folder, "*", System.IO.SearchOption.AllDirectories)
             ' The comparison is case-sensitive, so ".JPG" and ".jpeg" files are skipped.
@@ -410,7 +410,7 @@ Public Class FileUtils
 
             Dim label As String = Path.GetFileName(filePath)
 
-            If useFolderNameasLabel Then
+            If useFolderNameAsLabel Then
                 ' Uses the immediate parent folder. For example, images\cats\a.jpg gives "cats".
                 label = Directory.GetParent(filePath).Name
             Else
