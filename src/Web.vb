@@ -5,16 +5,16 @@ Public Class Web
     ''' </summary>
     Public Shared Function Download(url As String, destDir As String, destFileName As String) As Boolean
         ' Falls back to the last URL segment, so "a/b/model.zip" gives "model.zip".
-        If Equals(destFileName, Nothing) Then destFileName = url.Split("/"c).Last()
+        If destFileName Is Nothing Then destFileName = url.Split("/"c).Last()
         System.IO.Directory.CreateDirectory(destDir)
-        Dim relativeFilePath As String = System.IO.Path.Combine(destDir, destFileName)
-        If System.IO.File.Exists(relativeFilePath) Then
-            Console.WriteLine(($"{relativeFilePath} already exists."))
+        Dim destFilePath As String = System.IO.Path.Combine(destDir, destFileName)
+        If System.IO.File.Exists(destFilePath) Then
+            Console.WriteLine($"{destFilePath} already exists.")
             Return False
         End If
         Dim wC = New System.Net.WebClient()
-        Console.WriteLine($"Downloading {relativeFilePath}")
-        Dim tsk As System.Threading.Tasks.Task = System.Threading.Tasks.Task.Run(Sub() wC.DownloadFile(url, relativeFilePath))
+        Console.WriteLine($"Downloading {destFilePath}")
+        Dim tsk As System.Threading.Tasks.Task = System.Threading.Tasks.Task.Run(Sub() wC.DownloadFile(url, destFilePath))
         ' Prints one dot per second while the pool thread downloads.
         While Not tsk.IsCompleted
             System.Threading.Thread.Sleep(1000)
@@ -23,7 +23,7 @@ Public Class Web
         wC.Dispose()
         Console.WriteLine("")
         tsk.GetAwaiter().GetResult()
-        Console.WriteLine($"Downloaded {relativeFilePath}")
+        Console.WriteLine($"Downloaded {destFilePath}")
         Return True
     End Function
 End Class
