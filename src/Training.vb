@@ -1,7 +1,6 @@
 Imports Microsoft.ML
 Imports Microsoft.ML.Data
 Imports Microsoft.ML.Vision
-Imports System.Console
 Imports System.IO
 
 
@@ -80,8 +79,7 @@ Public Class DNNBinaryImageClassificationTrainer
 
         watch.Stop()
         ' A Long divided by an Integer gives a Double, so 1234 ms is reported as 1.234 seconds.
-        Dim elapsedMs As Long = watch.ElapsedMilliseconds
-        BackgroundTrainer.ReportProgress(0, $"Predicting and Evaluation took: {elapsedMs / 1000} seconds")
+        BackgroundTrainer.ReportProgress(0, $"Predicting and Evaluation took: {watch.ElapsedMilliseconds / 1000} seconds")
 
     End Sub
 
@@ -321,9 +319,8 @@ Public Class DNNBinaryImageClassificationTrainer
             Dim trainWatch = Stopwatch.StartNew()
             Dim trainedModel As ITransformer = trainingPipeline.Fit(trainSplit)
             trainWatch.Stop()
-            Dim trainMs As Long = trainWatch.ElapsedMilliseconds
             BackgroundTrainer.ReportProgress(5, "")
-            BackgroundTrainer.ReportProgress(5, $"*** Training completed: {trainMs / 1000} seconds ***")
+            BackgroundTrainer.ReportProgress(5, $"*** Training completed: {trainWatch.ElapsedMilliseconds / 1000} seconds ***")
 
             If BackgroundTrainer.CancellationPending Then
                 BackgroundTrainer.ReportProgress(9, "")
